@@ -1,0 +1,6 @@
+Module Program
+    Sub Main()
+        Application.Run(New SplashForm())
+        Application.Run(New MainForm())
+    End Sub
+End Module

@@ -334,7 +334,7 @@ Public Class MainForm
             End While
             resultLabel.Text = $"Costo minimo: {d(t):0.##}{Environment.NewLine}Percorso: {String.Join(" → ", path)}"
         End If
-        stepsBox.Items.AddRange(steps.Cast(Of Object)().ToArray())
+        stepsBox.Items.AddRange(steps.ToArray())
         surface.Invalidate()
         statusLabel.Text = "Dijkstra completato. Seleziona un passo nell'elenco per evidenziare il nodo visitato."
     End Sub
